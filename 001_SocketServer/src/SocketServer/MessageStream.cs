@@ -1,0 +1,157 @@
+using System;
+using System.Collections.Generic;
+using System.Net.Sockets;
+
+namespace SocketServer
+{
+    public class MessageStream
+    {
+        private byte[] buffer;
+        private int position;
+        private int length;
+        private int capacity;
+
+        public MessageStream()
+        {
+            this.buffer = new byte[0];
+            this.position = 0;
+            this.length = 0;
+            this.capacity = 0;
+        }
+        //读一个字节
+        private byte ReadByte()
+        {
+            if (this.position >= this.length)
+            {
+                return 0;
+            }
+            return this.buffer[this.position++];
+        }
+        //读一个int型
+        private int ReadInt()
+        {
+            int i = this.position += 4;
+            if (i > this.length)
+            {
+                this.position = this.length;
+                return -1;
+            }
+            return (int)this.buffer[i - 4] | (int)this.buffer[i - 3] << 8 | (int)this.buffer[i - 2] << 16 | (int)this.buffer[i - 1] << 24;
+        }
+        //读一段字节流
+        private byte[] ReadBytes(int count)
+        {
+            int num = this.length - this.position;
+            if (num > count)
+            {
+                num = count;
+            }
+            if (num <= 0)
+            {
+                return null;
+            }
+            byte[] array = new byte[num];
+            if (num > 8)
+            {
+                System.Buffer.BlockCopy(this.buffer, this.position, array, 0, num);
+            }
+            else
+            {
+                for (int i = num - 1; i >= 0; i--)
+                {
+                    array[i] = this.buffer[this.position + i];
+                }
+            }
+            this.position += num;
+            return array;
+        }
+
+        //读取消息
+        public bool Read(out Message message)
+        {
+            message = null;
+            this.position = 0;
+            if (this.length > 6)
+            {
+                message = new Message();//初始化消息对象
+                ///消息格式
+                message.Class = this.ReadByte();
+                message.Flag = this.ReadByte();
+                message.Size = this.ReadInt();
+                if (message.Size < 0)
+                {
+                    ///长度无效，丢弃已缓存的数据
+                    message = null;
+                    this.Remove(this.length);
+                    return false;
+                }
+                if (message.Size > 0)
+                {
+                    if (message.Size <= this.length - this.position)
+                    {
+                        message.Content = ReadBytes(message.Size);
+                    }
+                    else
+                    {
+                        message = null;
+                        return false;
+                    }
+                }
+
+                ///指针放在尾部方便下次写操作
+                this.Remove(message.Size + 6);
+                return true;
+            }
+            return false;
+        }
+        //用来初始化buffer
+        private void EnsureCapacity(int value)
+        {
+            if (value <= this.capacity)
+            {
+                return;
+            }
+            ///初始化长度
+            int num = value;
+            if (num < 256)
+                num = 256;
+            if (num < this.capacity * 2)
+                num = this.capacity * 2;
+            byte[] dstArray = new byte[num];
+            if (this.length > 0)
+            {
+                System.Buffer.BlockCopy(this.buffer, 0, dstArray, 0, this.length);
+            }
+            this.buffer = dstArray;
+            this.capacity = num;
+        }
+        //write处理
+        public void Write(byte[] inbuffer, int offset, int count)
+        {
+            if (inbuffer.Length - offset < count)
+            {
+                count = inbuffer.Length - offset;
+            }
+            this.EnsureCapacity(this.length + count);
+            //重置buffer中length后面的数组内容
+            Array.Clear(this.buffer, this.length, this.capacity - this.length);
+            //将inbuffer中的内容复制到指定的数组中
+            System.Buffer.BlockCopy(inbuffer, offset, this.buffer, this.length, count);
+            this.length += count;
+        }
+        //重置
+        private void Remove(int count)
+        {
+            if (this.length >= count)
+            {
+                System.Buffer.BlockCopy(this.buffer, count, this.buffer, 0, this.length - count);
+                this.length -= count;
+                Array.Clear(this.buffer, this.length, this.capacity - this.length);
+                return;
+            }
+            ///重置为流缓冲区起始点
+            this.length = 0;
+            Array.Clear(this.buffer, 0, this.capacity);
+        }
+    }
+}

@@ -1,0 +1,109 @@
+Option Explicit On
+Imports System
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+
+Namespace SocketClient
+Partial Public Class frmClient
+
+    Dim cliSocket As Socket
+    Dim IsConnected As Boolean = False
+    Dim myThread As Thread
+
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+
+        Dim iep As New IPEndPoint(IPAddress.Parse("127.0.0.1"), 11000)
+        cliSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+
+        Try
+            cliSocket.Connect(iep)
+            ListBox1.Items.Add("连接服务端成功!")
+            IsConnected = True
+
+            ' Receive blocks, so it runs off the UI thread.
+            myThread = New Thread(AddressOf ReciveMsg)
+            myThread.Start()
+
+        Catch ex As Exception
+            ListBox1.Items.Add(ex.Message)
+        End Try
+
+    End Sub
+
+    Public Sub ReciveMsg()
+
+        ' Upper bound 1024 gives 1025 bytes; each Receive is parsed as one whole message, with no
+        ' framing across reads.
+        Dim bytes(1024) As Byte
+        Dim data As String = String.Empty
+
+        While True
+
+            Dim d As Integer = cliSocket.Receive(bytes)
+            ' Zero bytes means the server closed the connection.
+            If d = 0 Then
+                IsConnected = False
+                cliSocket.Close()
+                Exit Sub
+            End If
+            Dim s As String : Dim ss() As String
+            data = Encoding.UTF8.GetString(bytes, 0, d)
+            s = data.Trim
+
+            ss = s.Split(CType("|", Char))
+
+            Select Case ss(0)
+
+                Case "Exit"
+
+                    IsConnected = False
+
+                    ' BeginInvoke moves the ListBox update onto the UI thread; the message text
+                    ' travels as AddInfo's sender.
+                    Me.BeginInvoke(New EventHandler(AddressOf AddInfo), New Object() {ss(1)})
+
+                    cliSocket.Shutdown(SocketShutdown.Both)
+                    cliSocket.Close()
+                    Exit Sub
+
+                Case "Chat"
+                    Me.BeginInvoke(New EventHandler(AddressOf AddInfo), New Object() {ss(1)})
+
+            End Select
+        End While
+
+    End Sub
+
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+
+        Dim sendbytes() As Byte
+        Dim tmpInt As Integer = 0
+        sendbytes = Encoding.UTF8.GetBytes("Chat|" + TextBox1.Text)
+        tmpInt = cliSocket.Send(sendbytes)
+        ListBox1.Items.Add("本地信息: " + TextBox1.Text)
+        TextBox1.Text = ""
+
+    End Sub
+
+    Public Sub AddInfo(ByVal sender As Object, ByVal e As EventArgs)
+        ListBox1.Items.Add("远程信息: " + sender.ToString)
+    End Sub
+
+    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+
+        ' IsConnected turns false after the server's Exit or close, so no notice goes to a closed
+        ' socket.
+        If (IsConnected) Then
+            Dim sendbytes() As Byte
+            Dim tmpInt As Integer = 0
+            sendbytes = Encoding.UTF8.GetBytes("Exit|客户端退出: " + MyBase.Handle.ToString)
+            tmpInt = cliSocket.Send(sendbytes)
+            ' The reader is a foreground thread, so it must be stopped before the process can end.
+            myThread.Abort()
+        End If
+
+    End Sub
+End Class
+End Namespace
