@@ -32,7 +32,7 @@ Public Class frmServer
 
         ' Listen runs off the UI thread, so list updates go through BeginInvoke; AddInfo reads the
         ' text from its sender argument.
-        Me.BeginInvoke(New EventHandler(AddressOf AddInfo), "服务端已启动，正在等待连接......") '显示提示信息
+        Me.BeginInvoke(New EventHandler(AddressOf AddInfo), "服务端已启动，正在等待连接......", Nothing) '显示提示信息
         ' Accept is called only once, so only the first client is ever served.
         mySocket = listener.Accept() '调用socket实例中的此函数可以堵塞线程
         IsRun = True
@@ -51,10 +51,10 @@ Public Class frmServer
             Dim da() As String = data.Trim().Split("|")
             Select Case da(0)
                 Case "Chat"
-                    Me.BeginInvoke(New EventHandler(AddressOf AddInfo), da(1))
+                    Me.BeginInvoke(New EventHandler(AddressOf AddInfo), da(1), Nothing)
                 Case "Exit"
                     IsRun = False
-                    Me.BeginInvoke(New EventHandler(AddressOf AddInfo), da(1))
+                    Me.BeginInvoke(New EventHandler(AddressOf AddInfo), da(1), Nothing)
                     mySocket.Shutdown(SocketShutdown.Both)
                     mySocket.Close()
                     Exit While

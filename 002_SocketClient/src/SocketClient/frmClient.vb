@@ -62,14 +62,14 @@ Partial Public Class frmClient
 
                     ' BeginInvoke moves the ListBox update onto the UI thread; the message text
                     ' travels as AddInfo's sender.
-                    Me.BeginInvoke(New EventHandler(AddressOf AddInfo), New Object() {ss(1)})
+                    Me.BeginInvoke(New EventHandler(AddressOf AddInfo), New Object() {ss(1), Nothing})
 
                     cliSocket.Shutdown(SocketShutdown.Both)
                     cliSocket.Close()
                     Exit Sub
 
                 Case "Chat"
-                    Me.BeginInvoke(New EventHandler(AddressOf AddInfo), New Object() {ss(1)})
+                    Me.BeginInvoke(New EventHandler(AddressOf AddInfo), New Object() {ss(1), Nothing})
 
             End Select
         End While
