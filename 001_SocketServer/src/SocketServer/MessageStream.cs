@@ -71,7 +71,7 @@ namespace SocketServer
         {
             message = null;
             this.position = 0;
-            if (this.length > 6)
+            if (this.length >= 6)
             {
                 message = new Message();//初始化消息对象
                 ///消息格式
