@@ -6,9 +6,9 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Module TestHelpers
-    '处理窗口消息，直到条件成立（最多五秒）
-    Public Sub Pump(ByVal done As Func(Of Boolean))
-        Dim until As DateTime = DateTime.Now.AddSeconds(5)
+    '处理窗口消息，直到条件成立（默认最多五秒）
+    Public Sub Pump(ByVal done As Func(Of Boolean), Optional ByVal seconds As Double = 5)
+        Dim until As DateTime = DateTime.Now.AddSeconds(seconds)
         While Not done() AndAlso DateTime.Now < until
             Application.DoEvents()
             Thread.Sleep(10)

@@ -68,7 +68,7 @@ namespace SocketServer
         /// </summary>
         public void StopServer()
         {
-            t.Abort();
+            listener.Close();
         }
         private void runServer()
         {
@@ -90,8 +90,11 @@ namespace SocketServer
         public void OnConnectRequest(IAsyncResult ar)
         {
             Socket session = (Socket)ar.AsyncState;
+            Socket clientSock;
+            try { clientSock = session.EndAccept(ar); }
+            catch (ObjectDisposedException) { return; } //监听已关闭
             ///开始连线 配置
-            NewConnection(session.EndAccept(ar));
+            NewConnection(clientSock);
             session.BeginAccept(new AsyncCallback(OnConnectRequest), session);
         }
         /// <summary>

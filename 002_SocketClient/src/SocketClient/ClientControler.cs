@@ -83,8 +83,8 @@ namespace SocketClient
                 ui.Post(Client.OnError, ex.Message);    //错误处理
             }
             // Starts the next receive with the same args, keeping exactly one receive pending at a
-            // time.
-            socket.ReceiveAsync(e);
+            // time; a receive of no bytes means the socket is closed, so none follows it.
+            if (e.BytesTransferred > 0) socket.ReceiveAsync(e);
             
         }
 

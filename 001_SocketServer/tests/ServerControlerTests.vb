@@ -1,0 +1,161 @@
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports System.Windows
+Imports SocketServer
+Imports Xunit
+
+'记录 ServerControler 经窗口的同步上下文发来的事件
+Class EventLog
+    Implements ServerEvent
+
+    Private ReadOnly events As New List(Of KeyValuePair(Of String, Object))
+
+    '等到名为 name 的事件发生，取出它的参数
+    Public Function Take(ByVal name As String) As Object
+        Pump(Function() Count(name) > 0)
+        Dim i As Integer = events.FindIndex(Function(ev) ev.Key = name)
+        Dim data As Object = events(i).Value
+        events.RemoveAt(i)
+        Return data
+    End Function
+
+    Public Function Count(ByVal name As String) As Integer
+        Return events.Where(Function(ev) ev.Key = name).Count()
+    End Function
+
+    Private Sub Add(ByVal name As String, ByVal data As Object)
+        events.Add(New KeyValuePair(Of String, Object)(name, data))
+    End Sub
+
+    Public Sub userEnter(ByVal data As Object) Implements ServerEvent.userEnter
+        Add("userEnter", data)
+    End Sub
+
+    Public Sub gotData(ByVal data As Object) Implements ServerEvent.gotData
+        Add("gotData", data)
+    End Sub
+
+    Public Sub delUser(ByVal data As Object) Implements ServerEvent.delUser
+        Add("delUser", data)
+    End Sub
+
+    Public Sub Onsend(ByVal data As Object) Implements ServerEvent.Onsend
+        Add("Onsend", data)
+    End Sub
+End Class
+
+'ServerControler：对端是一个普通的 TCP 客户端
+Public Class ServerControlerTests
+    Implements IDisposable
+
+    Private Const Port As Integer = 4530
+    Private log As New EventLog()
+    Private server As ServerControler
+    Private peer As TcpClient
+
+    '真实程序的目录里有策略文件；dotnet test 下 Forms.Application.StartupPath 是测试宿主的目录
+    Friend Shared Function NewServer(ByVal log As EventLog) As ServerControler
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clientaccesspolicy.xml"), Path.Combine(Forms.Application.StartupPath, "clientaccesspolicy.xml"), True)
+        SynchronizationContext.SetSynchronizationContext(New Forms.WindowsFormsSynchronizationContext())
+        Return New ServerControler(log, Port)
+    End Function
+
+    '开启监听，连上一个客户端，返回 userEnter 带来的 ServerMessage
+    Private Function Connect() As ServerMessage
+        server = NewServer(log)
+        server.StartupSocketServer()
+        Pump(Function()
+                 Try
+                     peer = New TcpClient("127.0.0.1", Port)
+                 Catch ex As SocketException
+                 End Try
+                 Return peer IsNot Nothing
+             End Function)
+        Return CType(log.Take("userEnter"), ServerMessage)
+    End Function
+
+    '消息的类别、标志与内容
+    Private Function Read(ByVal m As Message) As String
+        Return String.Format("{0} {1} {2}", m.Class, m.Flag, Encoding.UTF8.GetString(m.Content))
+    End Function
+
+    Private Function ReadFrame() As Message
+        Dim reader As New BinaryReader(peer.GetStream())
+        Dim head As Byte() = reader.ReadBytes(6)
+        Return Message.FromBytes(head.Concat(reader.ReadBytes(BitConverter.ToInt32(head, 2))).ToArray())
+    End Function
+
+    <Fact>
+    Public Sub ClientFramesAndCloseRaiseEvents()
+        Dim client As ServerMessage = Connect()
+        Assert.Equal(peer.Client.LocalEndPoint, client.Socket.RemoteEndPoint)
+
+        Dim frames As Byte() = New Message(1, 2, Encoding.UTF8.GetBytes("你好"), Nothing).ToBytes().Concat(New Message(3, 4, Encoding.UTF8.GetBytes("再见"), Nothing).ToBytes()).ToArray()
+        peer.GetStream().Write(frames, 0, frames.Length)
+        Dim data As ServerMessage = CType(log.Take("gotData"), ServerMessage)
+        Dim first As Message = Nothing, second As Message = Nothing
+        Pump(Function() If(first Is Nothing, data.Stream.Read(first), data.Stream.Read(second)) AndAlso second IsNot Nothing)
+        Assert.Equal("1 2 你好", Read(first))
+        Assert.Equal("3 4 再见", Read(second))
+
+        peer.Close()
+        Assert.NotNull(log.Take("delUser"))
+    End Sub
+
+    <Fact>
+    Public Sub SendMessageFormsPutFramesOnTheWire()
+        Dim client As ServerMessage = Connect()
+
+        server.SendMessage("你好", client, 1, 2)
+        Assert.Equal("1 2 你好", Read(ReadFrame()))
+        Assert.Same(client, log.Take("Onsend"))
+
+        server.SendMessage(New Message(3, 4, Encoding.UTF8.GetBytes("谁"), Nothing), client.Socket)
+        Assert.Equal("3 4 谁", Read(ReadFrame()))
+        Assert.Equal("服务端=>客户端[" + peer.Client.LocalEndPoint.ToString() + "]:谁", log.Take("Onsend"))
+
+        server.SendMessage(New Message(5, 6, Encoding.UTF8.GetBytes("无"), Nothing), client)
+        Assert.Equal("5 6 无", Read(ReadFrame()))
+        Pump(Function() False, 0.2)
+        Assert.Equal(0, log.Count("Onsend"))
+    End Sub
+
+    <Fact>
+    Public Sub StopServerRefusesNewConnections()
+        Connect()
+        server.StopServer()
+        Pump(Function() False, 0.2)
+        Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", Port))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If peer IsNot Nothing Then peer.Close()
+        server.StopServer()
+    End Sub
+End Class
+
+'端口 943 上的策略文件服务，由 ServerControler 启动
+Public Class PolicyServerTests
+
+    Private Function Ask(ByVal request As String) As Byte()
+        ServerControlerTests.NewServer(New EventLog())
+        Using peer As New TcpClient("127.0.0.1", 943), answer As New MemoryStream()
+            Dim bytes As Byte() = Encoding.UTF8.GetBytes(request)
+            peer.GetStream().Write(bytes, 0, bytes.Length)
+            peer.GetStream().CopyTo(answer)
+            Return answer.ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub PolicyRequestGetsTheFile()
+        Assert.Equal(File.ReadAllBytes(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clientaccesspolicy.xml")), Ask("<policy-file-request/>"))
+    End Sub
+
+    <Fact>
+    Public Sub OtherRequestIsClosedUnanswered()
+        Assert.Empty(Ask("<policy-file-request?>"))
+    End Sub
+End Class
