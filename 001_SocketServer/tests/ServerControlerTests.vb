@@ -6,28 +6,10 @@ Imports System.Windows
 Imports SocketServer
 Imports Xunit
 
-'记录 ServerControler 经窗口的同步上下文发来的事件
-Class EventLog
+'记录 ServerControler 发来的事件
+Class ServerEventLog
+    Inherits EventLog
     Implements ServerEvent
-
-    Private ReadOnly events As New List(Of KeyValuePair(Of String, Object))
-
-    '等到名为 name 的事件发生，取出它的参数
-    Public Function Take(ByVal name As String) As Object
-        Pump(Function() Count(name) > 0)
-        Dim i As Integer = events.FindIndex(Function(ev) ev.Key = name)
-        Dim data As Object = events(i).Value
-        events.RemoveAt(i)
-        Return data
-    End Function
-
-    Public Function Count(ByVal name As String) As Integer
-        Return events.Where(Function(ev) ev.Key = name).Count()
-    End Function
-
-    Private Sub Add(ByVal name As String, ByVal data As Object)
-        events.Add(New KeyValuePair(Of String, Object)(name, data))
-    End Sub
 
     Public Sub userEnter(ByVal data As Object) Implements ServerEvent.userEnter
         Add("userEnter", data)
@@ -51,12 +33,12 @@ Public Class ServerControlerTests
     Implements IDisposable
 
     Private Const Port As Integer = 4530
-    Private log As New EventLog()
+    Private log As New ServerEventLog()
     Private server As ServerControler
     Private peer As TcpClient
 
-    '真实程序的目录里有策略文件；dotnet test 下 Forms.Application.StartupPath 是测试宿主的目录
-    Friend Shared Function NewServer(ByVal log As EventLog) As ServerControler
+    '真实程序的目录里有策略文件；dotnet test 下 Application.StartupPath 是测试宿主的目录
+    Friend Shared Function NewServer(ByVal log As ServerEventLog) As ServerControler
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clientaccesspolicy.xml"), Path.Combine(Forms.Application.StartupPath, "clientaccesspolicy.xml"), True)
         SynchronizationContext.SetSynchronizationContext(New Forms.WindowsFormsSynchronizationContext())
         Return New ServerControler(log, Port)
@@ -140,7 +122,7 @@ End Class
 Public Class PolicyServerTests
 
     Private Function Ask(ByVal request As String) As Byte()
-        ServerControlerTests.NewServer(New EventLog())
+        ServerControlerTests.NewServer(New ServerEventLog())
         Using peer As New TcpClient("127.0.0.1", 943), answer As New MemoryStream()
             Dim bytes As Byte() = Encoding.UTF8.GetBytes(request)
             peer.GetStream().Write(bytes, 0, bytes.Length)

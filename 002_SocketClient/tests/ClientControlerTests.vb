@@ -7,24 +7,10 @@ Imports System.Windows
 Imports SocketClient
 Imports Xunit
 
-'记录 ClientControler 经窗口的同步上下文发来的事件
-Class EventLog
+'记录 ClientControler 发来的事件
+Class ClientEventLog
+    Inherits EventLog
     Implements IProcessor
-
-    Private ReadOnly events As New List(Of KeyValuePair(Of String, Object))
-
-    '等到名为 name 的事件发生，取出它的参数
-    Public Function Take(ByVal name As String) As Object
-        Pump(Function() events.Exists(Function(ev) ev.Key = name))
-        Dim i As Integer = events.FindIndex(Function(ev) ev.Key = name)
-        Dim data As Object = events(i).Value
-        events.RemoveAt(i)
-        Return data
-    End Function
-
-    Private Sub Add(ByVal name As String, ByVal data As Object)
-        events.Add(New KeyValuePair(Of String, Object)(name, data))
-    End Sub
 
     Public Sub ProcessData(ByVal receivedData As Object) Implements IProcessor.ProcessData
         Add("ProcessData", receivedData)
@@ -44,7 +30,7 @@ Public Class ClientControlerTests
     Implements IDisposable
 
     Private Const Port As Integer = 4540
-    Private log As New EventLog()
+    Private log As New ClientEventLog()
     Private listener As New TcpListener(IPAddress.Loopback, Port)
     Private client As ClientControler
     Private peer As Socket
