@@ -77,10 +77,15 @@ Public Class ServerControlerTests
         Dim frames As Byte() = New Message(1, 2, Encoding.UTF8.GetBytes("你好"), Nothing).ToBytes().Concat(New Message(3, 4, Encoding.UTF8.GetBytes("再见"), Nothing).ToBytes()).ToArray()
         peer.GetStream().Write(frames, 0, frames.Length)
         Dim data As ServerMessage = CType(log.Take("gotData"), ServerMessage)
-        Dim first As Message = Nothing, second As Message = Nothing
-        Pump(Function() If(first Is Nothing, data.Stream.Read(first), data.Stream.Read(second)) AndAlso second IsNot Nothing)
-        Assert.Equal("1 2 你好", Read(first))
-        Assert.Equal("3 4 再见", Read(second))
+        Dim got As New List(Of String)
+        Dim m As Message = Nothing
+        Pump(Function()
+                 While data.Stream.Read(m)
+                     got.Add(Read(m))
+                 End While
+                 Return got.Count = 2
+             End Function)
+        Assert.Equal({"1 2 你好", "3 4 再见"}, got)
 
         peer.Close()
         Assert.NotNull(log.Take("delUser"))
