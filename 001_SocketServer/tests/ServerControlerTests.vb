@@ -91,6 +91,32 @@ Public Class ServerControlerTests
         Assert.NotNull(log.Take("delUser"))
     End Sub
 
+    '两个客户端交错发来的帧各归各的连接
+    <Fact>
+    Public Sub TwoClientsFramesStayApart()
+        Connect()
+        Dim first As TcpClient = peer
+        peer = New TcpClient("127.0.0.1", Port)
+        log.Take("userEnter")
+        Dim half As Byte() = New Message(1, 2, Encoding.UTF8.GetBytes("甲"), Nothing).ToBytes()
+        first.GetStream().Write(half, 0, 4)
+        log.Take("gotData")
+        Dim whole As Byte() = New Message(3, 4, Encoding.UTF8.GetBytes("乙"), Nothing).ToBytes()
+        peer.GetStream().Write(whole, 0, whole.Length)
+        Dim m As Message = Nothing
+        Dim data As ServerMessage = CType(log.Take("gotData"), ServerMessage)
+        Assert.Equal(peer.Client.LocalEndPoint, data.Socket.RemoteEndPoint)
+        Assert.True(data.Stream.Read(m))
+        Assert.Equal("3 4 乙", Read(m))
+
+        first.GetStream().Write(half, 4, half.Length - 4)
+        data = CType(log.Take("gotData"), ServerMessage)
+        Assert.Equal(first.Client.LocalEndPoint, data.Socket.RemoteEndPoint)
+        Assert.True(data.Stream.Read(m))
+        Assert.Equal("1 2 甲", Read(m))
+        first.Close()
+    End Sub
+
     <Fact>
     Public Sub SendMessageFormsPutFramesOnTheWire()
         Dim client As ServerMessage = Connect()

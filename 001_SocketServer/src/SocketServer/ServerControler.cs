@@ -19,16 +19,11 @@ namespace SocketServer
         private Socket listener;
         ///服务端监听端口
         private int Sport;
-        ///异常信息码
-        private SocketError socketerror;
 
         ///服务器登录后UI反馈接口
         private ServerEvent uiDisPlay;
         ///记录调用线程的ui变量
         private SynchronizationContext ui;
-
-        ///监听信息队列
-        private ServerMessage listenerMess = new ServerMessage();
 
         ///线程委托变量
         private Thread t;
@@ -103,9 +98,9 @@ namespace SocketServer
         /// <param name="clientSock">连接新客户端的socket实例</param>
         public void NewConnection(Socket clientSock)
         {
-            SetupRecieveCallback(clientSock);
             ServerMessage clientMessage = new ServerMessage();
             clientMessage.Socket = clientSock;
+            SetupRecieveCallback(clientMessage);
             ///开始UI线程事件，即用户登录
             ui.Post(new SendOrPostCallback(uiDisPlay.userEnter), clientMessage);
         }
@@ -118,11 +113,12 @@ namespace SocketServer
         /// <summary>
         /// 设定数据接收响应
         /// </summary>
-        /// <param name="sock"></param>
-        public void SetupRecieveCallback(Socket sock)
+        /// <param name="listenerMess">该客户端自己的消息队列</param>
+        public void SetupRecieveCallback(ServerMessage listenerMess)
         {
             AsyncCallback recieveData = new AsyncCallback(OnRecievedData);
-            sock.BeginReceive(listenerMess.Buffer, 0, listenerMess.Buffer.Length, SocketFlags.None, out socketerror, recieveData, sock);
+            SocketError socketerror;
+            listenerMess.Socket.BeginReceive(listenerMess.Buffer, 0, listenerMess.Buffer.Length, SocketFlags.None, out socketerror, recieveData, listenerMess);
 
             //异常捕获
             CatchWithSocketError(socketerror, listenerMess);
@@ -130,20 +126,21 @@ namespace SocketServer
 
         public void OnRecievedData(IAsyncResult ar)
         {
-            Socket client = (Socket)ar.AsyncState;
-            listenerMess.Socket = client;
+            ServerMessage listenerMess = (ServerMessage)ar.AsyncState;
+            Socket client = listenerMess.Socket;
 
             //接受数据的实际字节数
+            SocketError socketerror;
             int BytesRead = client.EndReceive(ar, out socketerror);
-            //异常捕获
-            CatchWithSocketError(socketerror, listenerMess);
+            //异常捕获，已关闭的连接到此为止
+            if (CatchWithSocketError(socketerror, listenerMess)) return;
             if (BytesRead > 0)
             {
                 listenerMess.Stream.Write(listenerMess.Buffer, 0, BytesRead);
                 ///开始UI线程事件，即数据接收处理
                 ui.Post(new SendOrPostCallback(uiDisPlay.gotData), listenerMess);
                 ///继续一次异步调用
-                SetupRecieveCallback(client);
+                SetupRecieveCallback(listenerMess);
             }
             else
             {
@@ -188,7 +185,7 @@ namespace SocketServer
         /// <summary>
         /// 异步Socket异常处理
         /// </summary>
-        private void CatchWithSocketError(SocketError error, ServerMessage client)
+        private bool CatchWithSocketError(SocketError error, ServerMessage client)
         {
             //catch socket error
             if (error == SocketError.Disconnecting ||
@@ -198,6 +195,7 @@ namespace SocketServer
             {
                 client.Socket.Close();
                 ui.Post(new SendOrPostCallback(uiDisPlay.delUser), client);
+                return true;
             }
 
             if (error == SocketError.MessageSize ||
@@ -207,7 +205,9 @@ namespace SocketServer
             {
                 client.Socket.Close();
                 ui.Post(new SendOrPostCallback(uiDisPlay.delUser), client);
+                return true;
             }
+            return false;
         }
         #endregion
 
@@ -221,6 +221,7 @@ namespace SocketServer
             //catch exception occured by send message on none-connected socket
             if (client.Socket.Connected)
             {
+                SocketError socketerror;
                 byte[] szData = System.Text.Encoding.UTF8.GetBytes(data);
 
                 Message message = new Message(messClass, flag, szData, client.Socket);
@@ -240,6 +241,7 @@ namespace SocketServer
         {
             if (client.Connected)
             {
+                SocketError socketerror;
                 byte[] szData = message.ToBytes();
 
                 string who = System.Text.Encoding.UTF8.GetString(message.Content, 0, message.Size);
@@ -253,6 +255,7 @@ namespace SocketServer
         {
             if (client.Socket.Connected)
             {
+                SocketError socketerror;
                 byte[] szData = message.ToBytes();
 
                 client.Socket.BeginSend(szData, 0, szData.Length, SocketFlags.None, out socketerror, new AsyncCallback(OnDataSent), client);
@@ -269,11 +272,18 @@ namespace SocketServer
         /// </summary>
         private void OnDataSent(IAsyncResult async)
         {
+            SocketError socketerror;
             ServerMessage stateobject = async.AsyncState as ServerMessage;
             if (stateobject != null)
             {
                 stateobject.Socket.EndSend(async, out socketerror);
                 CatchWithSocketError(socketerror, stateobject);
+            }
+            else
+            {
+                Socket client = (Socket)async.AsyncState;
+                client.EndSend(async, out socketerror);
+                CatchWithSocketError(socketerror, client);
             }
         }
 
