@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Net.Sockets;
+using System.Runtime.CompilerServices;
 
 namespace SocketServer
 {
@@ -66,7 +67,8 @@ namespace SocketServer
             return array;
         }
 
-        //读取消息
+        //读取消息；接收线程写入的同时，界面线程在读，故读写互斥
+        [MethodImpl(MethodImplOptions.Synchronized)]
         public bool Read(out Message message)
         {
             message = null;
@@ -126,6 +128,7 @@ namespace SocketServer
             this.capacity = num;
         }
         //write处理
+        [MethodImpl(MethodImplOptions.Synchronized)]
         public void Write(byte[] inbuffer, int offset, int count)
         {
             if (inbuffer.Length - offset < count)
