@@ -152,23 +152,50 @@ End Class
 '端口 943 上的策略文件服务，由 ServerControler 启动
 Public Class PolicyServerTests
 
-    Private Function Ask(ByVal request As String) As Byte()
+    Private policy As Byte() = File.ReadAllBytes(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clientaccesspolicy.xml"))
+
+    Public Sub New()
         ServerControlerTests.NewServer(New ServerEventLog())
-        Using peer As New TcpClient("127.0.0.1", 943), answer As New MemoryStream()
-            Dim bytes As Byte() = Encoding.UTF8.GetBytes(request)
-            peer.GetStream().Write(bytes, 0, bytes.Length)
-            peer.GetStream().CopyTo(answer)
-            Return answer.ToArray()
+    End Sub
+
+    Private Function Connect() As TcpClient
+        Return New TcpClient("127.0.0.1", 943)
+    End Function
+
+    Private Sub Send(ByVal peer As TcpClient, ByVal text As String)
+        Dim bytes As Byte() = Encoding.UTF8.GetBytes(text)
+        peer.GetStream().Write(bytes, 0, bytes.Length)
+    End Sub
+
+    '发出（余下的）请求并结束发送，读到对方关闭为止
+    Private Function Ask(ByVal peer As TcpClient, ByVal request As String) As Byte()
+        Using peer
+            Using answer As New MemoryStream()
+                Send(peer, request)
+                peer.Client.Shutdown(SocketShutdown.Send)
+                Assert.True(peer.Client.Poll(5000000, SelectMode.SelectRead))
+                peer.GetStream().CopyTo(answer)
+                Return answer.ToArray()
+            End Using
         End Using
     End Function
 
     <Fact>
     Public Sub PolicyRequestGetsTheFile()
-        Assert.Equal(File.ReadAllBytes(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clientaccesspolicy.xml")), Ask("<policy-file-request/>"))
+        Assert.Equal(policy, Ask(Connect(), "<policy-file-request/>"))
+
+        '两个连接交错发来的请求各得其答
+        Dim first As TcpClient = Connect()
+        Send(first, "<policy-")
+        Pump(Function() False, 0.2)
+        Assert.Equal(policy, Ask(Connect(), "<policy-file-request/>"))
+        Assert.Equal(policy, Ask(first, "file-request/>"))
     End Sub
 
     <Fact>
     Public Sub OtherRequestIsClosedUnanswered()
-        Assert.Empty(Ask("<policy-file-request?>"))
+        Assert.Empty(Ask(Connect(), "<policy-file-request?>"))
+        '请求未收完就断开的连接被关闭
+        Assert.Empty(Ask(Connect(), "<policy-"))
     End Sub
 End Class

@@ -14,8 +14,13 @@ namespace SocketServer
 
         private byte[] policyBuffer = null;
 
-        private byte[] requestBuffer = null;
-        private int received = 0;
+        //每个连接各自的接收字节流与已收字节数
+        private class PolicyRequest
+        {
+            public Socket Socket;
+            public byte[] Buffer;
+            public int Received;
+        }
 
         private readonly string policyRequestString = "<policy-file-request/>";
 
@@ -62,12 +67,13 @@ namespace SocketServer
             catch (SocketException)
             { return; }
             ///初始化与请求字符串等长的接收字节流
-            requestBuffer = new byte[policyRequestString.Length];
-            received = 0;
+            PolicyRequest request = new PolicyRequest();
+            request.Socket = clientSocket;
+            request.Buffer = new byte[policyRequestString.Length];
             try
             {
-                clientSocket.BeginReceive(requestBuffer, 0, policyRequestString.Length,
-                    SocketFlags.None, new AsyncCallback(OnReceive), clientSocket);
+                clientSocket.BeginReceive(request.Buffer, 0, policyRequestString.Length,
+                    SocketFlags.None, new AsyncCallback(OnReceive), request);
             }
             catch (SocketException)
             {
@@ -79,20 +85,28 @@ namespace SocketServer
         //跨域数据接收
         private void OnReceive(IAsyncResult result)
         {
-            Socket clientSocket = result.AsyncState as Socket;
+            PolicyRequest request = result.AsyncState as PolicyRequest;
+            Socket clientSocket = request.Socket;
             bool flag;
             string requestString;
             try
             {
-                received += clientSocket.EndReceive(result);
-                flag = received >= policyRequestString.Length;
-                if (!flag)
+                int count = clientSocket.EndReceive(result);
+                //对方在请求收完之前断开
+                if (count == 0)
                 {
-                    clientSocket.BeginReceive(requestBuffer, received, policyRequestString.Length - received,
-                        SocketFlags.None, new AsyncCallback(OnReceive), clientSocket);
+                    clientSocket.Close();
                     return;
                 }
-                requestString = Encoding.UTF8.GetString(requestBuffer, 0, received);
+                request.Received += count;
+                flag = request.Received >= policyRequestString.Length;
+                if (!flag)
+                {
+                    clientSocket.BeginReceive(request.Buffer, request.Received, policyRequestString.Length - request.Received,
+                        SocketFlags.None, new AsyncCallback(OnReceive), request);
+                    return;
+                }
+                requestString = Encoding.UTF8.GetString(request.Buffer, 0, request.Received);
                 if (StringComparer.InvariantCultureIgnoreCase.Compare(requestString, policyRequestString) != 0)
                 {
                     clientSocket.Close();
