@@ -65,6 +65,13 @@ Public Class frmServerTests
         Assert.Equal("Chat|在", Receive())
         Assert.Equal("本地信息: 在", List(2))
         Assert.Equal("", box.Text)
+
+        '客户端重置连接后不再发送
+        peer.Client.LingerState = New LingerOption(True, 0)
+        peer.Client.Close()
+        Pump(Function() False, 0.2)
+        CType(form.Controls("btnSend"), Button).PerformClick()
+        Assert.Equal(3, List.Count)
     End Sub
 
     <Fact>

@@ -16,6 +16,7 @@ Public Class frmServer
         ' Listening runs on its own thread so the blocking Accept and Receive calls do not freeze
         ' the window.
         myThread = New Thread(AddressOf Listen) '实例化线程
+        myThread.IsBackground = True '阻塞中的线程不妨碍程序退出
         myThread.Start() '启动线程
     End Sub
 
@@ -34,12 +35,21 @@ Public Class frmServer
         ' text from its sender argument.
         Me.BeginInvoke(New EventHandler(AddressOf AddInfo), "服务端已启动，正在等待连接......", Nothing) '显示提示信息
         ' Accept is called only once, so only the first client is ever served.
-        mySocket = listener.Accept() '调用socket实例中的此函数可以堵塞线程
+        Try
+            mySocket = listener.Accept() '调用socket实例中的此函数可以堵塞线程
+        Catch ex As SocketException
+            Return '窗口关闭时侦听器已关闭
+        End Try
         IsRun = True
 
         While True
-            Dim len = mySocket.Receive(buffer) '客户端发来的字节流长度
-            ' Receive returns 0 once the client closes its side.
+            Dim len As Integer
+            Try
+                len = mySocket.Receive(buffer) '客户端发来的字节流长度
+            Catch ex As SocketException
+                len = 0
+            End Try
+            ' Receive returns 0 once the client closes its side; a reset counts the same.
             If len = 0 Then '客户端已断开连接
                 IsRun = False
                 mySocket.Close()
@@ -48,7 +58,7 @@ Public Class frmServer
             data = Encoding.UTF8.GetString(buffer, 0, len) '把客户端的字节流转换为字符串
             ' Each message is "Kind|text", the same form btnSend and FormClosing send; kinds other
             ' than Chat and Exit are ignored.
-            Dim da() As String = data.Trim().Split("|")
+            Dim da() As String = data.Trim().Split(New Char() {"|"c}, 2)
             Select Case da(0)
                 Case "Chat"
                     Me.BeginInvoke(New EventHandler(AddressOf AddInfo), da(1), Nothing)
