@@ -40,6 +40,9 @@ Public Class frmClientTests
         Dim expected As String = Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", 11000)).Message
         form.Show()
         Assert.Equal(expected, List(0))
+        '未连接时发送什么也不做
+        CType(form.Controls("Button1"), Button).PerformClick()
+        Assert.Equal(1, List.Count)
     End Sub
 
     <Fact>
@@ -51,6 +54,13 @@ Public Class frmClientTests
         Assert.Equal("Chat|你好", Receive())
         Assert.Equal("本地信息: 你好", List(1))
         Assert.Equal("", box.Text)
+
+        '服务端重置连接后不再发送
+        peer.LingerState = New LingerOption(True, 0)
+        peer.Close()
+        Pump(Function() False, 0.2)
+        CType(form.Controls("Button1"), Button).PerformClick()
+        Assert.Equal(2, List.Count)
     End Sub
 
     <Fact>

@@ -24,6 +24,7 @@ Partial Public Class frmClient
 
             ' Receive blocks, so it runs off the UI thread.
             myThread = New Thread(AddressOf ReciveMsg)
+            myThread.IsBackground = True
             myThread.Start()
 
         Catch ex As Exception
@@ -41,8 +42,13 @@ Partial Public Class frmClient
 
         While True
 
-            Dim d As Integer = cliSocket.Receive(bytes)
-            ' Zero bytes means the server closed the connection.
+            Dim d As Integer
+            Try
+                d = cliSocket.Receive(bytes)
+            Catch ex As SocketException
+                d = 0
+            End Try
+            ' Zero bytes means the server closed the connection; a reset counts the same.
             If d = 0 Then
                 IsConnected = False
                 cliSocket.Close()
@@ -52,7 +58,7 @@ Partial Public Class frmClient
             data = Encoding.UTF8.GetString(bytes, 0, d)
             s = data.Trim
 
-            ss = s.Split(CType("|", Char))
+            ss = s.Split(New Char() {"|"c}, 2)
 
             Select Case ss(0)
 
@@ -78,6 +84,7 @@ Partial Public Class frmClient
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
 
+        If Not IsConnected Then Return '未连接服务端
         Dim sendbytes() As Byte
         Dim tmpInt As Integer = 0
         sendbytes = Encoding.UTF8.GetBytes("Chat|" + TextBox1.Text)
@@ -100,7 +107,8 @@ Partial Public Class frmClient
             Dim tmpInt As Integer = 0
             sendbytes = Encoding.UTF8.GetBytes("Exit|客户端退出: " + MyBase.Handle.ToString)
             tmpInt = cliSocket.Send(sendbytes)
-            ' The reader is a foreground thread, so it must be stopped before the process can end.
+            ' The reader is a background thread, so a Receive that Abort cannot interrupt does not
+            ' keep the process running.
             myThread.Abort()
         End If
 
