@@ -31,40 +31,40 @@ namespace SocketServer
         //读一个int型
         private int ReadInt()
         {
-            int i = this.position += 4;
-            if (i > this.length)
+            int nextPosition = this.position += 4;
+            if (nextPosition > this.length)
             {
                 this.position = this.length;
                 return -1;
             }
-            return (int)this.buffer[i - 4] | (int)this.buffer[i - 3] << 8 | (int)this.buffer[i - 2] << 16 | (int)this.buffer[i - 1] << 24;
+            return this.buffer[nextPosition - 4] | this.buffer[nextPosition - 3] << 8 | this.buffer[nextPosition - 2] << 16 | this.buffer[nextPosition - 1] << 24;
         }
         //读一段字节流
         private byte[] ReadBytes(int count)
         {
-            int num = this.length - this.position;
-            if (num > count)
+            int readcount = this.length - this.position;
+            if (readcount > count)
             {
-                num = count;
+                readcount = count;
             }
-            if (num <= 0)
+            if (readcount <= 0)
             {
                 return null;
             }
-            byte[] array = new byte[num];
-            if (num > 8)
+            byte[] result = new byte[readcount];
+            if (readcount > 8)
             {
-                System.Buffer.BlockCopy(this.buffer, this.position, array, 0, num);
+                System.Buffer.BlockCopy(this.buffer, this.position, result, 0, readcount);
             }
             else
             {
-                for (int i = num - 1; i >= 0; i--)
+                for (int i = readcount - 1; i >= 0; i--)
                 {
-                    array[i] = this.buffer[this.position + i];
+                    result[i] = this.buffer[this.position + i];
                 }
             }
-            this.position += num;
-            return array;
+            this.position += readcount;
+            return result;
         }
 
         //读取消息；接收线程写入的同时，界面线程在读，故读写互斥
@@ -114,18 +114,18 @@ namespace SocketServer
                 return;
             }
             ///初始化长度
-            int num = value;
-            if (num < 256)
-                num = 256;
-            if (num < this.capacity * 2)
-                num = this.capacity * 2;
-            byte[] dstArray = new byte[num];
+            int newCapacity = value;
+            if (newCapacity < 256)
+                newCapacity = 256;
+            if (newCapacity < this.capacity * 2)
+                newCapacity = this.capacity * 2;
+            byte[] newBuffer = new byte[newCapacity];
             if (this.length > 0)
             {
-                System.Buffer.BlockCopy(this.buffer, 0, dstArray, 0, this.length);
+                System.Buffer.BlockCopy(this.buffer, 0, newBuffer, 0, this.length);
             }
-            this.buffer = dstArray;
-            this.capacity = num;
+            this.buffer = newBuffer;
+            this.capacity = newCapacity;
         }
         //write处理
         [MethodImpl(MethodImplOptions.Synchronized)]
