@@ -116,21 +116,21 @@ namespace SocketClient
         // 确保缓冲区容量足够
         private void EnsureCapacity(int value)
         {
-            int messageLenth;
+            int newCapacity;
             if (value > capacity)
             {
                 // 容量分配大小：大于256则按所需容量分配，否则按256字节分配；
                 // 如果容量小于两倍当前容量则按双倍分配
-                messageLenth = value;
-                if (messageLenth < minsize) messageLenth = minsize;
-                if (messageLenth < (capacity * 2)) messageLenth = (capacity * 2);
+                newCapacity = value;
+                if (newCapacity < minsize) newCapacity = minsize;
+                if (newCapacity < (capacity * 2)) newCapacity = (capacity * 2);
                 
-                byte[] messageBuffer = new byte[messageLenth];
+                byte[] newBuffer = new byte[newCapacity];
                 // 将原有数据拷贝到新的缓冲区
-                if( length > 0) System.Buffer.BlockCopy(buffer, 0, messageBuffer, 0, length);
+                if( length > 0) System.Buffer.BlockCopy(buffer, 0, newBuffer, 0, length);
 
-                buffer = messageBuffer;
-                capacity = messageLenth;
+                buffer = newBuffer;
+                capacity = newCapacity;
             }
         }
 
@@ -204,7 +204,7 @@ namespace SocketClient
         public Message(byte @class, byte flag, byte[] content)
         {
             this.Class = @class; this.Flag = flag; this.Size = content.Length;
-            this.Content = content; this.clientSocket = clientSocket;
+            this.Content = content;
         }
 
         /// <summary>
