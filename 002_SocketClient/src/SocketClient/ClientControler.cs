@@ -103,8 +103,7 @@ namespace SocketClient
                 // once.
                 sockSend.RemoteEndPoint = socket.RemoteEndPoint;                //设置目标为当前链接点
 
-                Message cusMessage = msg as Message;
-                byte[] buffer = cusMessage.ToBytes();                           //将信息转化为byte数组
+                byte[] buffer = msg.ToBytes();                                  //将信息转化为byte数组
 
                 sockSend.SetBuffer(buffer, 0, buffer.Length);
                 socket.SendAsync(sockSend);                                     //发送socket
