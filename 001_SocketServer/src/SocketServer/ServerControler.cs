@@ -113,39 +113,39 @@ namespace SocketServer
         /// <summary>
         /// 设定数据接收响应
         /// </summary>
-        /// <param name="listenerMess">该客户端自己的消息队列</param>
-        public void SetupRecieveCallback(ServerMessage listenerMess)
+        /// <param name="clientMessage">该客户端自己的消息队列</param>
+        public void SetupRecieveCallback(ServerMessage clientMessage)
         {
             AsyncCallback recieveData = new AsyncCallback(OnRecievedData);
             SocketError socketerror;
-            listenerMess.Socket.BeginReceive(listenerMess.Buffer, 0, listenerMess.Buffer.Length, SocketFlags.None, out socketerror, recieveData, listenerMess);
+            clientMessage.Socket.BeginReceive(clientMessage.Buffer, 0, clientMessage.Buffer.Length, SocketFlags.None, out socketerror, recieveData, clientMessage);
 
             //异常捕获
-            CatchWithSocketError(socketerror, listenerMess);
+            CatchWithSocketError(socketerror, clientMessage);
         }
 
         public void OnRecievedData(IAsyncResult ar)
         {
-            ServerMessage listenerMess = (ServerMessage)ar.AsyncState;
-            Socket client = listenerMess.Socket;
+            ServerMessage clientMessage = (ServerMessage)ar.AsyncState;
+            Socket client = clientMessage.Socket;
 
             //接受数据的实际字节数
             SocketError socketerror;
             int BytesRead = client.EndReceive(ar, out socketerror);
             //异常捕获，已关闭的连接到此为止
-            if (CatchWithSocketError(socketerror, listenerMess)) return;
+            if (CatchWithSocketError(socketerror, clientMessage)) return;
             if (BytesRead > 0)
             {
-                listenerMess.Stream.Write(listenerMess.Buffer, 0, BytesRead);
+                clientMessage.Stream.Write(clientMessage.Buffer, 0, BytesRead);
                 ///开始UI线程事件，即数据接收处理
-                ui.Post(new SendOrPostCallback(uiDisPlay.gotData), listenerMess);
+                ui.Post(new SendOrPostCallback(uiDisPlay.gotData), clientMessage);
                 ///继续一次异步调用
-                SetupRecieveCallback(listenerMess);
+                SetupRecieveCallback(clientMessage);
             }
             else
             {
                 ///开始UI线程事件，断开客户端链接
-                ui.Post(new SendOrPostCallback(uiDisPlay.delUser), listenerMess);
+                ui.Post(new SendOrPostCallback(uiDisPlay.delUser), clientMessage);
                 client.Shutdown(SocketShutdown.Both);
                 client.Close();
             }
@@ -244,8 +244,8 @@ namespace SocketServer
                 SocketError socketerror;
                 byte[] szData = message.ToBytes();
 
-                string who = System.Text.Encoding.UTF8.GetString(message.Content, 0, message.Size);
-                ui.Post(new SendOrPostCallback(uiDisPlay.Onsend), "服务端=>客户端["+client.RemoteEndPoint.ToString()+"]:"+who);
+                string text = System.Text.Encoding.UTF8.GetString(message.Content, 0, message.Size);
+                ui.Post(new SendOrPostCallback(uiDisPlay.Onsend), "服务端=>客户端["+client.RemoteEndPoint.ToString()+"]:"+text);
 
                 client.BeginSend(szData, 0, szData.Length, SocketFlags.None, out socketerror, new AsyncCallback(OnDataSent), client);
                 CatchWithSocketError(socketerror, client);
