@@ -87,8 +87,6 @@ namespace SocketServer
         {
             PolicyRequest request = result.AsyncState as PolicyRequest;
             Socket clientSocket = request.Socket;
-            bool flag;
-            string requestString;
             try
             {
                 int count = clientSocket.EndReceive(result);
@@ -99,14 +97,13 @@ namespace SocketServer
                     return;
                 }
                 request.Received += count;
-                flag = request.Received >= policyRequestString.Length;
-                if (!flag)
+                if (request.Received < policyRequestString.Length)
                 {
                     clientSocket.BeginReceive(request.Buffer, request.Received, policyRequestString.Length - request.Received,
                         SocketFlags.None, new AsyncCallback(OnReceive), request);
                     return;
                 }
-                requestString = Encoding.UTF8.GetString(request.Buffer, 0, request.Received);
+                string requestString = Encoding.UTF8.GetString(request.Buffer, 0, request.Received);
                 if (StringComparer.InvariantCultureIgnoreCase.Compare(requestString, policyRequestString) != 0)
                 {
                     clientSocket.Close();
