@@ -90,7 +90,7 @@ Public Class frmServer
     Private Sub Form1_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If IsRun = True Then
             Dim data As Byte() = Encoding.UTF8.GetBytes("Exit|服务端退出: " + Me.Handle.ToString())
-            Dim len As Integer = mySocket.Send(data)
+            mySocket.Send(data)
         End If
 
         listener.Close() '关闭侦听器

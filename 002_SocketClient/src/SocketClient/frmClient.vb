@@ -54,11 +54,10 @@ Partial Public Class frmClient
                 cliSocket.Close()
                 Exit Sub
             End If
-            Dim s As String : Dim ss() As String
+            Dim ss() As String
             data = Encoding.UTF8.GetString(bytes, 0, d)
-            s = data.Trim
 
-            ss = s.Split(New Char() {"|"c}, 2)
+            ss = data.Trim.Split(New Char() {"|"c}, 2)
 
             Select Case ss(0)
 
@@ -86,9 +85,8 @@ Partial Public Class frmClient
 
         If Not IsConnected Then Return '未连接服务端
         Dim sendbytes() As Byte
-        Dim tmpInt As Integer = 0
         sendbytes = Encoding.UTF8.GetBytes("Chat|" + TextBox1.Text)
-        tmpInt = cliSocket.Send(sendbytes)
+        cliSocket.Send(sendbytes)
         ListBox1.Items.Add("本地信息: " + TextBox1.Text)
         TextBox1.Text = ""
 
@@ -104,9 +102,8 @@ Partial Public Class frmClient
         ' socket.
         If (IsConnected) Then
             Dim sendbytes() As Byte
-            Dim tmpInt As Integer = 0
             sendbytes = Encoding.UTF8.GetBytes("Exit|客户端退出: " + MyBase.Handle.ToString)
-            tmpInt = cliSocket.Send(sendbytes)
+            cliSocket.Send(sendbytes)
             ' The reader is a background thread, so a Receive that Abort cannot interrupt does not
             ' keep the process running.
             myThread.Abort()
